@@ -17,6 +17,17 @@ Public Class SXBH3Tests
     End Sub
 
     <Fact>
+    Sub RecordWithoutChildRowsKeepsTheHeaderLength()
+        Dim output = Run("SXBH3", SlotConfig, Xml(
+            "<itemNo>1</itemNo><copyNo>2</copyNo><Author>דוד</Author><Author>משה</Author>",
+            "<itemNo>3</itemNo><copyNo>4</copyNo>"))
+        AssertLabel(output,
+            Mark & "C40;itemNo1", "C40;copyNo1", "C40;CopyDat1", "C40;Author1", "C40;Author2", "C40;barc", "C40;BARCIS", "C40;COLPIC",
+            Mark & "1", "2", "0", "דוד", "משה", "1$M2", "1$M$M2", "",
+            Mark & "3", "4", "1", "", "", "3$M4", "3$M$M4", "")
+    End Sub
+
+    <Fact>
     Sub DropsQuestionMarksOnlyFromLinesOutsideTheAnsiCodePage()
         Dim output = Run("SXBH3", SlotConfig, Xml("<itemNo>a?b中c</itemNo><copyNo>x?y</copyNo><copyLocation>7</copyLocation>"))
         AssertLabel(output,

@@ -235,17 +235,13 @@ Module Module1
 
     ''' <summary>
     ''' Writes the "_Text" columns of the child rows, then pads with blank lines up to MaxChild. For
-    ''' example, MaxChild 3 and two values written gives one blank line. No rows means no padding
-    ''' either.
+    ''' example, MaxChild 3 and two values written gives one blank line, and no rows gives three.
     ''' </summary>
     Private Sub PrintRowValues(ByVal rows() As DataRow, ByVal filename As String)
 
         Dim i As Integer
         Dim j As Integer
 
-        If rows.Length <= 0 Then
-            Exit Sub
-        End If
         i = 0
         'Loop through each row in the dataset.
         Dim row As DataRow
