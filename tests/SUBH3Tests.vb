@@ -24,8 +24,11 @@ Public Class SUBH3Tests
     Sub CleansQuestionMarksOutOfCA()
         ' One leading and one trailing "?" go; one still inside reverses CA without them.
         Dim output = Run("SUBH3", SlotConfig, Utf16("CA:?abc?", "@@:", "CA:?ab中cd?", "@@:"))
-        AssertLabel(output, Header.Concat({
-            Mark, "", "abc", "", "", "", "", "", "", "", "", "", "", "", "", "$M", "$M$M", "F",
-            Mark, "", "dcba", "", "", "", "", "", "", "", "", "", "", "", "", "$M", "$M$M", "F"}).ToArray())
+        AssertLabel(output, Header.Concat(OnlyCA("abc")).Concat(OnlyCA("dcba")).ToArray())
     End Sub
+
+    ''' <summary>The lines of a record that holds nothing but this CA.</summary>
+    Friend Shared Function OnlyCA(ca As String) As String()
+        Return {Mark, "", ca}.Concat(Enumerable.Repeat("", 12)).Concat({"$M", "$M$M", "F"}).ToArray()
+    End Function
 End Class

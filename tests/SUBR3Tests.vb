@@ -14,7 +14,6 @@ Public Class SUBR3Tests
     <Fact>
     Sub DropsDirectionMarksFromCA()
         Dim output = Run("SUBR3", SlotConfig, Utf16("CA:a" & ChrW(&H202D) & "bc" & ChrW(&H202C), "@@:"))
-        AssertLabel(output, Header.Concat({
-            Mark, "", "abc", "", "", "", "", "", "", "", "", "", "", "", "", "$M", "$M$M", "F"}).ToArray())
+        AssertLabel(output, Header.Concat(SUBH3Tests.OnlyCA("abc")).ToArray())
     End Sub
 End Class
