@@ -20,16 +20,17 @@ Module Runner
     End Function
 
     ''' <summary>
-    ''' Runs the program on the given input with "in" and "out" as arguments (or "in" alone) and
-    ''' returns the output file's bytes, or Nothing when it wrote no file. The folder must hold
-    ''' nothing else afterwards.
+    ''' Runs the program on the given input (no "in" file when it is Nothing) with "in" and "out" as
+    ''' arguments (or "in" alone) and returns the output file's bytes, or Nothing when it wrote no
+    ''' file. It must end with an error exactly when fails is set. The folder must hold nothing else
+    ''' afterwards.
     ''' </summary>
-    Function Run(name As String, config As String, input As Byte(), Optional withOutput As Boolean = True) As Byte()
+    Function Run(name As String, config As String, input As Byte(), Optional withOutput As Boolean = True, Optional fails As Boolean = False) As Byte()
         Dim work = Directory.CreateTempSubdirectory("conv").FullName
         Try
             Directory.CreateDirectory(Path.Combine(work, "c:"))
             File.WriteAllText(Path.Combine(work, "c:", "yaafcon3.txt"), config)
-            File.WriteAllBytes(Path.Combine(work, "in"), input)
+            If input IsNot Nothing Then File.WriteAllBytes(Path.Combine(work, "in"), input)
             Dim start As New ProcessStartInfo("mono") With {.WorkingDirectory = work, .RedirectStandardError = True}
             start.Environment("MONO_IOMAP") = "all"
             start.ArgumentList.Add(ExePath(name))
@@ -42,7 +43,7 @@ Module Runner
                     p.Kill(True)
                     Throw New TimeoutException(name & " did not end")
                 End If
-                Assert.True(p.ExitCode = 0, name & " failed: " & errors.Result)
+                Assert.True((p.ExitCode <> 0) = fails, name & " ended with " & p.ExitCode & ": " & errors.Result)
             End Using
             Dim written = Directory.GetFileSystemEntries(work).Select(AddressOf Path.GetFileName).Except({"c:", "in", "out"})
             Assert.Empty(written)

@@ -17,7 +17,12 @@ Public Class SUBH3Tests
     Sub TakesThePictureFromTyWhenTheConfigSaysSo()
         Dim output = Run("SUBH3", SlotConfig & "SYSTEM_NUMBER=TY" & vbLf, Utf16("CN1:כחול", "CLO:12", "TY:14x", "@@:"))
         AssertLabel(output, Header.Concat({
-            Mark, "", "", "כחול", "", "", "", "", "4.jpg", "", "", "", "14x", "", "", "$M", "$M$M", "F"}).ToArray())
+            Mark, "", "", "כחול", "", "", "", "12", "4.jpg", "", "", "", "14x", "", "", "$M", "$M$M", "F"}).ToArray())
+    End Sub
+
+    <Fact>
+    Sub MissingInputEndsWithAnErrorAndNoOutput()
+        Assert.Null(Run("SUBH3", SlotConfig, Nothing, fails:=True))
     End Sub
 
     <Fact>

@@ -20,11 +20,14 @@ Public Class SXBH3Tests
     Sub RecordWithoutChildRowsKeepsTheHeaderLength()
         Dim output = Run("SXBH3", SlotConfig, Xml(
             "<itemNo>1</itemNo><copyNo>2</copyNo><Author>דוד</Author><Author>משה</Author>",
-            "<itemNo>3</itemNo><copyNo>4</copyNo>"))
+            "<itemNo>3</itemNo><copyNo>4</copyNo>",
+            "<itemNo>5</itemNo>"))
+        ' The last record lacks copyNo, which is written empty.
         AssertLabel(output,
             Mark & "C40;itemNo1", "C40;copyNo1", "C40;CopyDat1", "C40;Author1", "C40;Author2", "C40;barc", "C40;BARCIS", "C40;COLPIC",
             Mark & "1", "2", "0", "דוד", "משה", "1$M2", "1$M$M2", "",
-            Mark & "3", "4", "1", "", "", "3$M4", "3$M$M4", "")
+            Mark & "3", "4", "1", "", "", "3$M4", "3$M$M4", "",
+            Mark & "5", "", "2", "", "", "5$M", "5$M$M", "")
     End Sub
 
     <Fact>

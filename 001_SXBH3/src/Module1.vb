@@ -153,24 +153,24 @@ Module Module1
                         If i = 0 Then
                             ' Chr(179) marks the start of each record. Line breaks inside values
                             ' are removed so each value stays one output line.
-                            writeLineToFile(Chr(179) & Replace(Replace(CStr(ds.Tables(0).Rows(ii)(i)), Chr(10), ""), Chr(13), ""), cmd_list(2))
+                            writeLineToFile(Chr(179) & Replace(Replace(CStr(ds.Tables(0).Rows(ii)(i) & ""), Chr(10), ""), Chr(13), ""), cmd_list(2))
                         Else
-                            writeLineToFile(Replace(Replace(CStr(ds.Tables(0).Rows(ii)(i)), Chr(10), ""), Chr(13), ""), cmd_list(2))
+                            writeLineToFile(Replace(Replace(CStr(ds.Tables(0).Rows(ii)(i) & ""), Chr(10), ""), Chr(13), ""), cmd_list(2))
 
                         End If
                         ColName = ds.Tables(0).Columns(i).ToString()
                         Select Case ColName
 
                             Case "itemNo"
-                                l_item = ds.Tables(0).Rows(ii)(i)
+                                l_item = ds.Tables(0).Rows(ii)(i) & ""
                             Case "copyNo"
-                                corp = ds.Tables(0).Rows(ii)(i)
+                                corp = ds.Tables(0).Rows(ii)(i) & ""
                             Case "issueNumber"
 
-                                issueNumber = ds.Tables(0).Rows(ii)(i)
+                                issueNumber = ds.Tables(0).Rows(ii)(i) & ""
                             Case "copyLocation"
 
-                                copyLocation = ds.Tables(0).Rows(ii)(i)
+                                copyLocation = ds.Tables(0).Rows(ii)(i) & ""
                                 Dim numcopy As String
 
                                 ' One or two leading digits give the location number, e.g. "12A"
@@ -390,7 +390,10 @@ Function IsAnsi(ByVal s As String) As Boolean
 
         For ii = 1 To 20
             num = sr.ReadLine()
-            If num = "" Then Return False
+            If num = "" Then
+                sr.Close()
+                Return False
+            End If
             Dim find As Integer
             find = InStr(num, ":")
             If find > 0 Then
@@ -400,6 +403,7 @@ Function IsAnsi(ByVal s As String) As Boolean
                     cc(ii) = CInt(aa)
                 End If
             Else
+                sr.Close()
                 Return False
 
             End If
@@ -407,6 +411,7 @@ Function IsAnsi(ByVal s As String) As Boolean
 
         Next
 
+        sr.Close()
         Return True
     End Function
 End Module

@@ -30,7 +30,6 @@ Module Module1
         barcis = ""
     End Sub
     Sub Main()
-        On Error Resume Next
         Dim s As String
         Dim i, n, j As Integer
         Dim cmd As Object = System.Environment.CommandLine
@@ -46,6 +45,7 @@ Module Module1
         ' is missing.
         If c < 3 Then
             Application.Exit()
+            Exit Sub
         End If
         If (readconf()) Then
         ' Deleting first stops this run from appending to old output, because writeLineToFile
@@ -141,8 +141,8 @@ Module Module1
                             ' The picture is picked when the CLO line is read, using the CN1 value
                             ' seen so far. CN1 must come before CLO within a record, or the
                             ' colour-name match sees an empty CN1.
+                            CLO = Mid(buff, n + 1, Len(buff))
                             If CLOFiled = "CLO" Then
-                                CLO = Mid(buff, n + 1, Len(buff))
                                 Select Case CN1
                                     Case "אדום"
                                         CLOPIC = "red.jpg"

@@ -547,6 +547,7 @@ Module Module1
             ' An empty line, or the end of the file (Nothing compares equal to ""), before 20
             ' entries makes the whole config fail.
             If s = "" Then
+                fs.Close()
                 Return False
             End If
             Dim k As Integer
@@ -559,10 +560,12 @@ Module Module1
                     cc(i) = CInt(s1)
                 End If
             Else
+                fs.Close()
                 Return False
             End If
 
         Next
+        fs.Close()
         Return True
     End Function
 
