@@ -15,8 +15,7 @@ Module Runner
         ' This assembly lies in tests/bin/<configuration>/net10.0/.
         Dim here As New DirectoryInfo(AppContext.BaseDirectory.TrimEnd("/"c))
         Dim root = here.Parent.Parent.Parent.Parent.FullName
-        Dim folder = Directory.GetDirectories(root, "0*_" & name).Single()
-        Return Path.Combine(folder, "src", "bin", here.Parent.Name, "net48", name & ".exe")
+        Return Path.Combine(root, "src", name, "bin", here.Parent.Name, "net48", name & ".exe")
     End Function
 
     ''' <summary>
