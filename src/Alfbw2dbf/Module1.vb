@@ -7,30 +7,15 @@ Module Module1
     Public Sub Main()
         On Error GoTo Err_AFB2DBF
         Dim param As String
-        Dim project_dir As String
-        Dim commandlinestring As Object
         Dim k As Integer : k = 0
         Dim in_file As System.IO.StreamReader
         Dim out_file As System.IO.StreamReader
         Dim incommandline() As String
         Dim outcommandline() As String
-        Dim ttinyosni As Integer
-        Dim tmpstr As String
-        Dim nn As Integer
         Dim nextvalue As Object
         Dim outfields() As String
-        Dim sys_num_field As Integer
         Dim inline As Object
-        Dim tmpc As String
-        Dim ni As Integer
-        Dim outline As Object
-        Dim out_line As Object
         Dim nth_field As Integer
-        Dim separate_lines() As String
-        Dim nseparate As Integer
-        Dim separate_out_file As Object
-        'UPGRADE_ISSUE: Command$ function is not supported. Click for more: 'ms-help://MS.VSCC.v80/dv_commoner/local/redirect.htm?keyword="9B7D5ADD-D8FE-4819-A36C-6DEDAF088CC7"'
-        commandlinestring = System.Environment.CommandLine
         k = 0
         incommandline = System.Environment.GetCommandLineArgs()
         For Each param In incommandline
@@ -47,11 +32,9 @@ Module Module1
         ' as the first character of StartupPath.
         out_file = New System.IO.StreamReader(Mid(System.Windows.Forms.Application.StartupPath, 1, 1) & ":\yaafcon3.txt")
         k = 0
-        project_dir = ""
 
         Dim sysnum As Integer : sysnum = -1
         Dim daliline As Object
-        Dim systemnum As Integer
         Do
             daliline = out_file.ReadLine
             ' Scanning stops at the first empty line, so a SYSTEM_NUMBER entry after a blank line

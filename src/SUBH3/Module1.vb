@@ -32,7 +32,6 @@ Module Module1
     Sub Main()
         Dim s As String
         Dim i, n, j As Integer
-        Dim cmd As Object = System.Environment.CommandLine
         Dim c As Integer = 0
         Dim Temp As Object
 

@@ -63,12 +63,10 @@ Module Module1
         'выбор файлов.
 
         ' *******************************************************************
-        Dim cmd_line
 
         ' The argument array includes the program path at index 0, so c counts it too. Index 1 is
         ' the input file and index 2 the output file.
         Dim c As Integer = 0
-        cmd_line = System.Environment.CommandLine
 
         cmds = System.Environment.GetCommandLineArgs()
         For Each arg As String In cmds

@@ -35,7 +35,6 @@ Module Module1
         RWRKAD = ""
     End Sub
     Sub Main()
-        Dim ss = Environment.CommandLine
         Dim i As Integer = 0
         ' cmds(0) is the program path, cmds(1) the input file and cmds(2) the output file. The
         ' loop counts the arguments into i.

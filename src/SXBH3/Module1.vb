@@ -15,8 +15,6 @@ Module Module1
 
         Try
             ''standard params needed to run VB program
-            Dim cmd As Object
-            cmd = Environment.CommandLine
 
             Dim dei_test As Integer
             dei_test = 0
