@@ -9,9 +9,9 @@ Module Module1
         Dim param As String
         Dim k As Integer : k = 0
         Dim in_file As System.IO.StreamReader
-        Dim out_file As System.IO.StreamReader
+        Dim conf_file As System.IO.StreamReader
         Dim incommandline() As String
-        Dim outcommandline() As String
+        Dim infields() As String
         Dim nextvalue As Object
         Dim outfields() As String
         Dim inline As Object
@@ -30,26 +30,26 @@ Module Module1
         End If
         ' The configuration file is read from the root of the drive the program starts from, taken
         ' as the first character of StartupPath.
-        out_file = New System.IO.StreamReader(Mid(System.Windows.Forms.Application.StartupPath, 1, 1) & ":\yaafcon3.txt")
+        conf_file = New System.IO.StreamReader(Mid(System.Windows.Forms.Application.StartupPath, 1, 1) & ":\yaafcon3.txt")
         k = 0
 
         Dim sysnum As Integer : sysnum = -1
-        Dim daliline As Object
+        Dim confline As Object
         Do
-            daliline = out_file.ReadLine
+            confline = conf_file.ReadLine
             ' Scanning stops at the first empty line, so a SYSTEM_NUMBER entry after a blank line
             ' is never seen.
-            If Len(daliline) = 0 Then Exit Do
-            If Mid(daliline, 1, 13) = "SYSTEM_NUMBER" Then
+            If Len(confline) = 0 Then Exit Do
+            If Mid(confline, 1, 13) = "SYSTEM_NUMBER" Then
                 ' Characters 15 to 19 hold the field number, and character 14 is skipped. A
                 ' non-numeric value raises an error that goes to the message box.
-                sysnum = CInt(Mid(daliline, 15, 5))
+                sysnum = CInt(Mid(confline, 15, 5))
                 Exit Do
             End If
-        Loop Until daliline Is Nothing
+        Loop Until confline Is Nothing
         ' Without a readable entry, field 15 is split.
         If sysnum = -1 Then sysnum = 15
-        out_file.Close()
+        conf_file.Close()
         ' writeLineToFile only appends, so an old output file would keep its earlier records.
         If System.IO.File.Exists(incommandline(2)) Then
             System.IO.File.Delete(incommandline(2))
@@ -58,7 +58,7 @@ Module Module1
 
         in_file = New System.IO.StreamReader(incommandline(1), System.Text.Encoding.UTF8)
         ' Slots 0 to 40. A record with more than 40 separators raises an index error.
-        outcommandline = New String(40) {}
+        infields = New String(40) {}
 
         ' There are 26 header lines, matching the 26 lines written for each record: fields 1 to
         ' 21, four split parts and "FALSE".
@@ -95,7 +95,7 @@ Module Module1
             nth_field = 1
             ' Clearing the slots stops a short record from keeping the previous record's values.
             Do While nth_field <= 39
-                outcommandline(nth_field) = ""
+                infields(nth_field) = ""
                 nth_field = nth_field + 1
             Loop
             nth_field = 1
@@ -105,7 +105,7 @@ Module Module1
             ' dropped.
             Do While k < Len(inline)
                 If Mid(inline, k, 3) = "~~~" Then
-                    outcommandline(nth_field) = CStr(nextvalue)
+                    infields(nth_field) = CStr(nextvalue)
                     nth_field = nth_field + 1
                     nextvalue = ""
                     k = k + 3
@@ -115,14 +115,14 @@ Module Module1
                 End If
             Loop
             ' Fields 5, 11 and 21 are cut to the 40 characters declared for them in the header.
-            outcommandline(5) = Mid(outcommandline(5), 1, 40)
-            outcommandline(11) = Mid(outcommandline(11), 1, 40)
-            outcommandline(11) = Replace(outcommandline(11), ":", "")
-            outcommandline(21) = Mid(outcommandline(21), 1, 40)
-            writeLineToFile(Chr(&HB3) & outcommandline(1), incommandline(2))
+            infields(5) = Mid(infields(5), 1, 40)
+            infields(11) = Mid(infields(11), 1, 40)
+            infields(11) = Replace(infields(11), ":", "")
+            infields(21) = Mid(infields(21), 1, 40)
+            writeLineToFile(Chr(&HB3) & infields(1), incommandline(2))
             k = 2
             Do While k <= 21
-                writeLineToFile(outcommandline(k), incommandline(2))
+                writeLineToFile(infields(k), incommandline(2))
                 k = k + 1
             Loop
 
@@ -130,22 +130,22 @@ Module Module1
             nth_field = 1
             nextvalue = ""
             k = 1
-            outcommandline(sysnum) = cut_blanks(outcommandline(sysnum))
+            infields(sysnum) = cut_blanks(infields(sysnum))
             ' The loop splits on single spaces, and double spaces give empty parts. "12 AB 7"
             ' yields "12", "AB", "7", with the fourth part written as an empty line.
-            Do While k < Len(outcommandline(sysnum))
-                If Mid(outcommandline(sysnum), k, 1) = " " Then
+            Do While k < Len(infields(sysnum))
+                If Mid(infields(sysnum), k, 1) = " " Then
                     outfields(nth_field) = CStr(nextvalue)
                     nth_field = nth_field + 1
                     nextvalue = ""
                     k = k + 1
                 Else
-                    nextvalue = nextvalue & Mid(outcommandline(sysnum), k, 1)
+                    nextvalue = nextvalue & Mid(infields(sysnum), k, 1)
                     k = k + 1
                 End If
             Loop
             ' The loop stops before the last character, so it is added here.
-            nextvalue = nextvalue & Mid(outcommandline(sysnum), k, 1)
+            nextvalue = nextvalue & Mid(infields(sysnum), k, 1)
             outfields(nth_field) = CStr(nextvalue)
             writeLineToFile(outfields(1), incommandline(2))
             writeLineToFile(outfields(2), incommandline(2))
@@ -168,12 +168,12 @@ Err_AFB2DBF:
         ' returns.
         Dim out_file As New System.IO.FileStream(fn, IO.FileMode.Append)
         Dim writer As New System.IO.BinaryWriter(out_file)
-        Dim das_ind As Integer
+        Dim ind As Integer
         With writer
             ' Each character becomes one byte. Letters listed below get fixed values, and others
             ' take Asc.
-            For das_ind = 1 To Len(outLine)
-                test = Mid$(outLine, das_ind, 1)
+            For ind = 1 To Len(outLine)
+                test = Mid$(outLine, ind, 1)
                 'UPGRADE_WARNING: Couldn't resolve default property of object test. Click for more: 'ms-help://MS.VSCC.v80/dv_commoner/local/redirect.htm?keyword="6A50421D-15FE-4896-8A1B-2EC21E9037B2"'
                 Select Case test
                     Case "א" : buff = 224
@@ -207,7 +207,7 @@ Err_AFB2DBF:
                         buff = Asc(test)
                 End Select
                 .Write(buff)
-            Next das_ind
+            Next ind
             ' Lines end with CR LF.
             buff = 13
             .Write(buff)

@@ -16,8 +16,8 @@ Module Module1
         Try
             ''standard params needed to run VB program
 
-            Dim dei_test As Integer
-            dei_test = 0
+            Dim arg_count As Integer
+            arg_count = 0
 
             Dim cmd_list(4) As String
             Dim c As Integer
@@ -32,13 +32,13 @@ Module Module1
 
                 'put values into array
                 For Each sInput In cmd_list
-                    cmd_list(dei_test) = sInput
-                    dei_test = dei_test + 1
+                    cmd_list(arg_count) = sInput
+                    arg_count = arg_count + 1
                 Next
 
                 ' Index 0 is the program path, 1 the input XML and 2 the output file. With fewer
                 ' arguments the run ends with no output.
-                If dei_test < 3 Then
+                If arg_count < 3 Then
                     Application.Exit()
                     Exit Sub
                 End If
