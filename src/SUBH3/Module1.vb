@@ -58,7 +58,7 @@ Module Module1
         ' There is one header line per field. The order must match print_rec, and BR_CONTROL pairs
         ' with the closing "F" line. Chr(179) marks the first line of the header and of each
         ' record.
-        writeLineToFile("" & Chr(179) & "C50;TI", cmds(2))
+        writeLineToFile(Chr(179) & "C50;TI", cmds(2))
         writeLineToFile("C50;AU", cmds(2))
         writeLineToFile("C50;CA", cmds(2))
         writeLineToFile("C15;CN1", cmds(2))

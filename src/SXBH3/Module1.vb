@@ -122,7 +122,7 @@ Module Module1
                                 ' For each child table, every column after the first gets MaxChild
                                 ' headers. A table "Author" with two columns and MaxChild 2 gives
                                 ' "C40;Author1" and "C40;Author2".
-                                writeLineToFile("C40;" & Replace(Replace(Mid(ds.Tables(rc).TableName.ToString(), 1, 7), Chr(10), ""), Chr(13), "") & j, cmd_list(2))
+                                writeLineToFile("C40;" & Replace(Replace(Mid(ds.Tables(rc).TableName, 1, 7), Chr(10), ""), Chr(13), "") & j, cmd_list(2))
                             Next
                         Next
                     Next
@@ -151,9 +151,9 @@ Module Module1
                         If i = 0 Then
                             ' Chr(179) marks the start of each record. Line breaks inside values
                             ' are removed so each value stays one output line.
-                            writeLineToFile(Chr(179) & Replace(Replace(CStr(ds.Tables(0).Rows(ii)(i) & ""), Chr(10), ""), Chr(13), ""), cmd_list(2))
+                            writeLineToFile(Chr(179) & Replace(Replace(ds.Tables(0).Rows(ii)(i) & "", Chr(10), ""), Chr(13), ""), cmd_list(2))
                         Else
-                            writeLineToFile(Replace(Replace(CStr(ds.Tables(0).Rows(ii)(i) & ""), Chr(10), ""), Chr(13), ""), cmd_list(2))
+                            writeLineToFile(Replace(Replace(ds.Tables(0).Rows(ii)(i) & "", Chr(10), ""), Chr(13), ""), cmd_list(2))
 
                         End If
                         ColName = ds.Tables(0).Columns(i).ToString()
