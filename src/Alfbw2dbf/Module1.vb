@@ -158,7 +158,7 @@ Module Module1
         Exit Sub
 
 Err_AFB2DBF:
-        MsgBox("אירעה התקלה הבאה בזמן ביצוע ההסבה" & Chr(13) & Err.Description, MsgBoxStyle.Information, "זיפל שים-לב")
+        MsgBox("אירעה התקלה הבאה בזמן ביצוע ההסבה" & vbCr & Err.Description, MsgBoxStyle.Information, "זיפל שים-לב")
         System.Windows.Forms.Application.Exit()
     End Sub
     Public Sub writeLineToFile(ByVal outLine As String, ByVal fn As String)

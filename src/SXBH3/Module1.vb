@@ -93,9 +93,9 @@ Module Module1
                     If (i = 0) Then
                         ' Names are cut to 7 characters and "1" is added, so "copyLocation"
                         ' becomes "C40;copyLoc1". Chr(179) marks the first header line.
-                        writeLineToFile(Chr(179) & "C40;" & Replace(Replace(Mid(ds.Tables(0).Columns(i).ToString(), 1, 7), Chr(10), ""), Chr(13), "") & "1", cmd_list(2))
+                        writeLineToFile(Chr(179) & "C40;" & Replace(Replace(Mid(ds.Tables(0).Columns(i).ToString(), 1, 7), vbLf, ""), vbCr, "") & "1", cmd_list(2))
                     Else
-                        writeLineToFile("C40;" & Replace(Replace(Mid(ds.Tables(0).Columns(i).ToString(), 1, 7), Chr(10), ""), Chr(13), "") & "1", cmd_list(2))
+                        writeLineToFile("C40;" & Replace(Replace(Mid(ds.Tables(0).Columns(i).ToString(), 1, 7), vbLf, ""), vbCr, "") & "1", cmd_list(2))
 
                     End If
 
@@ -122,7 +122,7 @@ Module Module1
                                 ' For each child table, every column after the first gets MaxChild
                                 ' headers. A table "Author" with two columns and MaxChild 2 gives
                                 ' "C40;Author1" and "C40;Author2".
-                                writeLineToFile("C40;" & Replace(Replace(Mid(ds.Tables(rc).TableName, 1, 7), Chr(10), ""), Chr(13), "") & j, cmd_list(2))
+                                writeLineToFile("C40;" & Replace(Replace(Mid(ds.Tables(rc).TableName, 1, 7), vbLf, ""), vbCr, "") & j, cmd_list(2))
                             Next
                         Next
                     Next
@@ -151,9 +151,9 @@ Module Module1
                         If i = 0 Then
                             ' Chr(179) marks the start of each record. Line breaks inside values
                             ' are removed so each value stays one output line.
-                            writeLineToFile(Chr(179) & Replace(Replace(ds.Tables(0).Rows(ii)(i) & "", Chr(10), ""), Chr(13), ""), cmd_list(2))
+                            writeLineToFile(Chr(179) & Replace(Replace(ds.Tables(0).Rows(ii)(i) & "", vbLf, ""), vbCr, ""), cmd_list(2))
                         Else
-                            writeLineToFile(Replace(Replace(ds.Tables(0).Rows(ii)(i) & "", Chr(10), ""), Chr(13), ""), cmd_list(2))
+                            writeLineToFile(Replace(Replace(ds.Tables(0).Rows(ii)(i) & "", vbLf, ""), vbCr, ""), cmd_list(2))
 
                         End If
                         ColName = ds.Tables(0).Columns(i).ToString()
@@ -223,7 +223,7 @@ Module Module1
 
         Catch ex As Exception
             ' Lines are appended as they go, so after an error the output may be partial.
-            MsgBox("אירעה התקלה הבאה בזמן ביצוע ההסבה" + Chr(13) + Err.Description, vbInformation, "selrotia שים-לב")
+            MsgBox("אירעה התקלה הבאה בזמן ביצוע ההסבה" + vbCr + Err.Description, vbInformation, "selrotia שים-לב")
 
         End Try
 
@@ -249,7 +249,7 @@ Module Module1
             For Each column In row.Table.Columns
                 If InStr(column.ColumnName, "_Text") > 0 Then
 
-                    writeLineToFile(Replace(Replace(CStr(row.Item(column)), Chr(10), ""), Chr(13), ""), filename)
+                    writeLineToFile(Replace(Replace(CStr(row.Item(column)), vbLf, ""), vbCr, ""), filename)
                     i = i + 1
                 End If
 
