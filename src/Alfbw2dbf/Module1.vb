@@ -16,7 +16,6 @@ Module Module1
         Dim outfields() As String
         Dim inline As Object
         Dim nth_field As Integer
-        k = 0
         incommandline = System.Environment.GetCommandLineArgs()
         For Each param In incommandline
             incommandline(k) = param
